@@ -1,0 +1,155 @@
+using System;
+
+using System.ComponentModel;
+using System.Data;
+using System.Diagnostics;
+using System.IO;
+using System.Net;
+using System.Windows;
+using System.Windows.Controls;
+using System.Windows.Shapes;
+
+namespace PayrollApp.UpdateApp
+{
+    /// <summary>
+    /// Interaction logic for DownloadPage.xaml
+    /// </summary>
+    public partial class DownloadPage : Page
+    {
+        string path = string.Empty;
+
+        public DownloadPage()
+        {
+            InitializeComponent();
+        }
+
+        private void Page_Loaded(object sender, RoutedEventArgs e)
+        {
+            try
+            {
+                string baseTemp;
+                // Use the user's environment temp path first
+                if (System.IO.Directory.Exists(System.IO.Path.GetTempPath()))
+                {
+                    baseTemp = System.IO.Path.GetTempPath();
+                }
+                else
+                {
+                    // Last resort: use system drive temp
+                    var systemDrive = System.IO.Path.GetPathRoot(
+                        Environment.GetFolderPath(Environment.SpecialFolder.System)
+                    );
+                    var tempPath = systemDrive + @"Temp\";
+
+                    if (!System.IO.Directory.Exists(tempPath))
+                    {
+                        System.IO.Directory.CreateDirectory(tempPath);
+                    }
+                    baseTemp = tempPath;
+                }
+
+                // Download into a new folder of its own under the temp path
+                path = System.IO.Path.Combine(baseTemp, System.IO.Path.GetRandomFileName())
+                       + System.IO.Path.DirectorySeparatorChar;
+                System.IO.Directory.CreateDirectory(path);
+
+                StartDownloadint();
+            }
+            catch (Exception ex)
+            {
+                NavigationService?.Navigate(new MessageUpdatePage(ex.Message, "Ok"));
+            }
+        }
+
+        private void StartDownloadint()
+        {
+            try
+            {
+                // Delete existing file if it exists
+                if (System.IO.File.Exists(path + "PayrollApp.exe"))
+                {
+                    System.IO.File.Delete(path + "PayrollApp.exe");
+                }
+
+                string updateUrl = "https://updates.example/2021/downloads/PayrollApp/PayrollApp.exe";
+
+                var client = new WebClient();
+                client.DownloadProgressChanged += client_DownloadProgressChanged;
+                client.DownloadFileCompleted += client_DownloadFileCompleted;
+
+                client.DownloadFileAsync(
+                    new Uri(updateUrl),
+                    path + "PayrollApp.exe"
+                );
+            }
+            catch (Exception ex)
+            {
+                NavigationService?.Navigate(new MessageUpdatePage(ex.Message, "Ok"));
+            }
+        }
+
+        private void client_DownloadProgressChanged(object sender, DownloadProgressChangedEventArgs e)
+        {
+            try
+            {
+                double bytesIn = double.Parse(e.BytesReceived.ToString());
+                double totalBytes = double.Parse(e.TotalBytesToReceive.ToString());
+                double percentage = bytesIn / totalBytes * 100;
+
+                progressBar.Value = int.Parse(Math.Truncate(percentage).ToString());
+            }
+            catch (Exception ex)
+            {
+                NavigationService?.Navigate(new MessageUpdatePage(ex.Message, "Ok"));
+            }
+        }
+
+        private void client_DownloadFileCompleted(object sender, System.ComponentModel.AsyncCompletedEventArgs e)
+        {
+            try
+            {
+                if (e.Cancelled)
+                {
+                    NavigationService?.Navigate(new MessageUpdatePage("The download was cancelled.", "Ok"));
+                    return;
+                }
+                if (e.Error != null)
+                {
+                    NavigationService?.Navigate(new MessageUpdatePage(e.Error.Message, "Ok"));
+                    return;
+                }
+
+                CloseConnection();
+
+                // Start the downloaded installer
+                System.Diagnostics.Process.Start(path + "PayrollApp.exe");
+
+                // Close the updater application
+                Environment.Exit(1);
+            }
+            catch (Exception ex)
+            {
+                NavigationService?.Navigate(new MessageUpdatePage(ex.Message, "Ok"));
+            }
+        }
+
+        private void CloseConnection()
+        {
+            try
+            {
+                using (var con = new MySql.Data.MySqlClient.MySqlConnection(
+                    Database.ConnectionFactory.GetSqlConnection()))
+                {
+                    if (con.State == System.Data.ConnectionState.Open)
+                    {
+                        con.Close();
+                    }
+                }
+            }
+            catch (Exception)
+            {
+                // Silent fail - connection might already be closed
+            }
+        }
+    }
+}
