@@ -1,5 +1,4 @@
 using MySql.Data.MySqlClient;
-using PayrollApp.Migration;
 using PayrollApp.Models;
 
 namespace PayrollApp.Data

@@ -1,7 +1,6 @@
 using MySql.Data.MySqlClient;
 using PayrollApp.Helpers;
 using PayrollApp.Properties;
-using PayrollApp.Utils;
 
 namespace PayrollApp.Database
 {

@@ -1,6 +1,4 @@
 using HandyControl.Tools;
-using PayrollApp.Migration.Pages;
-using PayrollApp.Utils;
 using System.Windows;
 using System.Windows.Input;
 
@@ -27,8 +25,8 @@ namespace PayrollApp.Database
         private void StackPanel_MouseDown(object sender, MouseButtonEventArgs e)
         {
             // The window has no system title bar, so the header row acts as the drag handle.
-            // DragMove throws unless the left button is down.
-            DragMove();
+            // DragMove requires the left button to be pressed, hence the button check.
+            if (e.ChangedButton == MouseButton.Left) DragMove();
         }
 
         private void Close_Click(object sender, RoutedEventArgs e)

@@ -319,7 +319,7 @@ namespace PayrollApp.Database
 
         private void Hyperlink_Click(object sender, RoutedEventArgs e)
         {
-            Process.Start("https://www.mysql.com/downloads/");
+            Process.Start(new ProcessStartInfo { FileName = "https://www.mysql.com/downloads/", UseShellExecute = true });
         }
 
 

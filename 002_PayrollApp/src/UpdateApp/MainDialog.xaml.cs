@@ -20,7 +20,7 @@ namespace PayrollApp.UpdateApp
         }
         private void StackPanel_MouseDown(object sender, MouseButtonEventArgs e)
         {
-            DragMove();
+            if (e.ChangedButton == MouseButton.Left) DragMove();
         }
     }
 }

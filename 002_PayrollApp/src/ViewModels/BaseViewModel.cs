@@ -196,7 +196,7 @@ namespace PayrollApp.ViewModels
                 int idx = Employees.IndexOf(_selected!);
                 if (idx >= 0) Employees[idx] = e;
             }
-            Selected = e; IsEditing = false; ApplyFilter();
+            ApplyFilter(); Selected = e; IsEditing = false;
 
             // Sync leave balance entitlements
             var bal = _leaveRepo.GetBalance(e.Id, DateTime.Today.Year);

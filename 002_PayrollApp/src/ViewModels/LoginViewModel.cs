@@ -68,7 +68,7 @@ namespace PayrollApp.ViewModels
             }
         }
 
-        private static string HashPassword(string pwd)
+        internal static string HashPassword(string pwd)
         {
             using var sha = System.Security.Cryptography.SHA256.Create();
             var bytes = sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(pwd));

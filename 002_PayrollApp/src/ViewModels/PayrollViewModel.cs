@@ -235,9 +235,9 @@ namespace PayrollApp.ViewModels
             if (confirm != MessageBoxResult.Yes) return;
 
             var period = SelectedPeriod;
-            // Inactive employees are included (activeOnly: false), so each one gets an entry for
+            // Inactive employees are included (includeInactive: true), so each one gets an entry for
             // every period generated.
-            var employees = _empRepo.GetAll(activeOnly: false);
+            var employees = _empRepo.GetAll(includeInactive: true);
             int generated = 0;
 
             foreach (var emp in employees)
@@ -257,7 +257,7 @@ namespace PayrollApp.ViewModels
 
                 // Count approved paid leave days that fall within this payroll period
                 var approvedLeaves = _leaveRepo.GetByEmployee(emp.Id)
-                    .Where(l => l.Type == LeaveType.AnnualPersonalWork
+                    .Where(l => l.IsPaid
                              && l.Status == LeaveStatus.Approved
                              && l.StartDate.Date <= period.EndDate.Date
                              && l.EndDate.Date >= period.StartDate.Date)

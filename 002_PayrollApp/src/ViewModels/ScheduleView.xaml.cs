@@ -81,6 +81,8 @@ namespace PayrollApp.ViewModels
             SaveCommand = new RelayCommand(SaveSchedule, () => AppSession.IsAdmin && IsEditing);
             DeleteCommand = new RelayCommand(DeleteSchedule, () => AppSession.IsAdmin && Selected != null);
             CancelCommand = new RelayCommand(Cancel, null);
+            // The preview is worked out from the form fields, so it is re-raised whenever one changes.
+            PropertyChanged += (s, e) => { if (e.PropertyName != nameof(DailyHoursPreview)) OnPropertyChanged(nameof(DailyHoursPreview)); };
         }
 
         public void OnActivated() => LoadData();
