@@ -18,6 +18,8 @@ namespace QuestPDF.Infrastructure
 {
     public enum LicenseType { Community, Professional, Enterprise }
 
+    public enum FontWeight { Normal = 400, Bold = 700 }
+
     public interface IContainer { }
 
     public interface ITableCellContainer : IContainer { }
@@ -215,6 +217,7 @@ namespace QuestPDF.Fluent
         public static T FontColor<T>(this T d, string color)  where T : TextSpanDescriptor { d.Run.Style.Color    = color; return d; }
         public static T Bold<T>(this T d)                     where T : TextSpanDescriptor { d.Run.Style.IsBold   = true;  return d; }
         public static T Italic<T>(this T d)                   where T : TextSpanDescriptor { d.Run.Style.IsItalic = true;  return d; }
+        public static T Weight<T>(this T d, FontWeight w)     where T : TextSpanDescriptor { d.Run.Style.IsBold   = w >= FontWeight.Bold; return d; }
     }
 
     // ── Container chain ──────────────────────────────────────────────────

@@ -81,7 +81,7 @@ namespace PayrollApp.Reports
                                     ?? "SALARY CERTIFICATE")
                                 .FontSize(tmpl.TitleFontSize > 0
                                     ? (float)tmpl.TitleFontSize : 14)
-                                .Bold()
+                                .Weight(tmpl.TitleBold ? FontWeight.Bold : FontWeight.Normal)
                                 .FontColor(PrimaryHex);
 
                             col.Item().Height(6);
@@ -158,7 +158,7 @@ namespace PayrollApp.Reports
                                     .Text(tmpl.IntroText)
                                     .FontSize(tmpl.IntroFontSize > 0
                                         ? (float)tmpl.IntroFontSize : 10)
-                                    .Bold();
+                                    .Weight(tmpl.IntroBold ? FontWeight.Bold : FontWeight.Normal);
 
                                 col.Item().Height(14);
                             }
@@ -170,7 +170,7 @@ namespace PayrollApp.Reports
                                     .Text(tmpl.TableHeading)
                                     .FontSize(tmpl.TableHeadingSize > 0
                                         ? (float)tmpl.TableHeadingSize : 11)
-                                    .Bold()
+                                    .Weight(tmpl.TableHeadingBold ? FontWeight.Bold : FontWeight.Normal)
                                     .FontColor(PrimaryHex);
 
                                 col.Item().Height(6);
@@ -253,7 +253,7 @@ namespace PayrollApp.Reports
                                     .Text(tmpl.ConclusionText)
                                     .FontSize(tmpl.ConclusionFontSize > 0
                                         ? (float)tmpl.ConclusionFontSize : 10)
-                                    .Bold();
+                                    .Weight(tmpl.ConclusionBold ? FontWeight.Bold : FontWeight.Normal);
 
                                 // The larger gap after the conclusion leaves room above the
                                 // signature line; it only appears when there is conclusion text.

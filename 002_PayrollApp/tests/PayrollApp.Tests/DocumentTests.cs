@@ -190,6 +190,21 @@ namespace PayrollApp.Tests
             Assert.DoesNotContain("Income Tax", text);
         }
 
+        [Fact]
+        public void SalaryCertificate_FollowsTheTemplatesBoldSettings()
+        {
+            string path = TempFile("pdf");
+            var tmpl = new SalaryCertificateTemplate { TitleBold = false, IntroText = "Certified herewith.", IntroBold = true };
+
+            SalaryCertificateGenerator.Generate(path, Emp(), tmpl, new List<EmployeeCompensation>(), Company);
+
+            using var pdf = PdfDocument.Open(path);
+            var words = pdf.GetPage(1).GetWords().ToList();
+            bool IsBold(string word) => words.First(w => w.Text == word).Letters[0].FontName.Contains("Bold");
+            Assert.False(IsBold("CERTIFICATE"));
+            Assert.True(IsBold("herewith."));
+        }
+
         // ── Termination documents (TerminationDialog) ────────────────────
 
         [Fact]
