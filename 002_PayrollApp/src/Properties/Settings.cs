@@ -22,5 +22,9 @@ namespace PayrollApp.Properties
         // Where ActivatePage sends a licence key; points at this machine unless changed.
         [UserScopedSetting, DefaultSettingValue("http://localhost:5080/activate")]
         public string LicenseServerUrl { get => (string)this[nameof(LicenseServerUrl)]; set => this[nameof(LicenseServerUrl)] = value; }
+
+        // The folder that holds PayrollApp.xml and PayrollApp.exe for the update check; points at this machine unless changed.
+        [UserScopedSetting, DefaultSettingValue("http://localhost:5081/")]
+        public string UpdateUrl        { get => (string)this[nameof(UpdateUrl)];        set => this[nameof(UpdateUrl)]        = value; }
     }
 }

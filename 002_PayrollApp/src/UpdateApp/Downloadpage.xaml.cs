@@ -71,7 +71,7 @@ namespace PayrollApp.UpdateApp
                     System.IO.File.Delete(path + "PayrollApp.exe");
                 }
 
-                string updateUrl = "https://updates.example/2021/downloads/PayrollApp/PayrollApp.exe";
+                string updateUrl = Properties.Settings.Default.UpdateUrl + "PayrollApp.exe";
 
                 var client = new WebClient();
                 client.DownloadProgressChanged += client_DownloadProgressChanged;

@@ -50,7 +50,7 @@ namespace PayrollApp.UpdateApp
             Version? latestVersion = null;
             Mouse.OverrideCursor = Cursors.Wait;
 
-            string xmlUrl = "https://updates.example/2021/downloads/PayrollApp/PayrollApp.xml";
+            string xmlUrl = Properties.Settings.Default.UpdateUrl + "PayrollApp.xml";
             string xmlElementVersion = "PayrollApp_Business";
 
             XmlTextReader? xmlReader = null;
