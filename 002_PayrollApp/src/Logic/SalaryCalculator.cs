@@ -42,9 +42,10 @@ namespace PayrollApp.Logic
             // ── Base pay ──────────────────────────────────────────────────
             // Monthly staff: the monthly salary, prorated by the plainest rule for shorter cycles
             // (a year of 12 months over 52 weeks: weekly = salary × 12 / 52, bi-weekly = × 12 / 26).
-            // Hourly staff: the hours worked × the hourly rate.
+            // Hourly staff: the hours worked less the overtime × the hourly rate; approved overtime
+            // is paid below, at the multiplier.
             if (emp.PayType == PayType.Hourly)
-                e.BasePay = (decimal)e.TotalWorkedHours * emp.HourlyRate;
+                e.BasePay = (decimal)(records.Sum(r => r.WorkedMinutes - r.OvertimeMinutes) / 60.0) * emp.HourlyRate;
             else
                 e.BasePay = period.Cycle switch
                 {

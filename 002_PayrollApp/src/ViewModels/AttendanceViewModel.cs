@@ -956,7 +956,7 @@ namespace PayrollApp.ViewModels
             if (TimeSpan.TryParseExact(s, @"h\:mm", null, out ts))
                 return workDate.Date + ts;
             // Try DateTime formats
-            string[] fmts = { "HH:mm", "H:mm", "hh:mm tt", "h:mm tt", "HH:mm:ss" };
+            string[] fmts = { "HH:mm", "H:mm", "hh:mm tt", "h:mm tt", "HH:mm:ss", "H:mm:ss" };
             if (DateTime.TryParseExact(s, fmts,
                 System.Globalization.CultureInfo.InvariantCulture,
                 System.Globalization.DateTimeStyles.None, out var dt))

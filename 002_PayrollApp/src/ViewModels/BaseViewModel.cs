@@ -292,7 +292,7 @@ namespace PayrollApp.ViewModels
             PayType       = PayType.Monthly;
             HourlyRate    = MonthlySalary = 0m; OvertimeMult = 1.5m;
             AnnualLeaveEntitlement = 21m;       SickLeaveEntitlement = 14m;
-            GracePeriod   = 5;
+            GracePeriod   = AppSession.Settings?.DefaultGracePeriodMinutes ?? 5;
             Role          = UserRole.Employee;  HireDate = DateTime.Today;  IsActive = true;
             TotalAllowances = TotalDeductions = 0m;
             SelectedSchedule = Schedules.FirstOrDefault(s => s.IsDefault) ?? Schedules.FirstOrDefault();

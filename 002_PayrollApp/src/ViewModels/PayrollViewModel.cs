@@ -57,7 +57,7 @@ namespace PayrollApp.ViewModels
         /// </summary>
         private DateTime _newStart = new DateTime(DateTime.Today.Year, DateTime.Today.Month, 1);
         private DateTime _newEnd = DateTime.Today;
-        private PayCycle _newCycle = PayCycle.Monthly;
+        private PayCycle _newCycle = AppSession.Settings?.DefaultPayCycle ?? PayCycle.Monthly;
 
         /// <summary>When blank, a default name from start date is used.</summary>
         public string NewPeriodName { get => _newPeriodName; set => SetField(ref _newPeriodName, value); }

@@ -142,13 +142,13 @@ namespace PayrollApp.Tests
         }
 
         [Fact]
-        public void BasePay_HourlyPaysWorkedHoursWithoutAbsenceDeduction_ShortCyclesProrateSalary()
+        public void BasePay_HourlyPaysHoursLessOvertimeWithoutAbsenceDeduction_ShortCyclesProrateSalary()
         {
             var hourly = new Employee { PayType = PayType.Hourly, HourlyRate = 10m };
             var day    = Calc(Rec(Mon, "09:00", "18:00"));       // 540 worked, 60 OT
             day.OvertimeStatus = OvertimeStatus.Approved;
             var e = SalaryCalculator.CalculatePayrollEntry(hourly, Std, Month(hourly, Feb, day), new AppSettings(), Feb, 0);
-            Assert.Equal(90m, e.BasePay);                        // 9 worked h × 10
+            Assert.Equal(80m, e.BasePay);                        // (9 worked h − 1 OT h) × 10
             Assert.Equal(15m, e.OvertimePay);                    // 1 h × 10 × 1.5
             Assert.Equal(19,  e.DaysAbsent);
             Assert.Equal(0m,  e.AbsenceDeduction);
