@@ -52,9 +52,10 @@ namespace PayrollApp.Database
             }
             catch (Exception ex)
             {
-                // Errors are shown in a dialog and swallowed, so callers cannot tell whether the
-                // command succeeded.
+                // Errors are shown in a dialog and then passed on, so callers know the command
+                // failed.
                 HandyMessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Hand);
+                throw;
             }
             finally
             {

@@ -174,6 +174,10 @@ namespace PayrollApp.Database
                                 HandyMessageBox.Show("Invalid connection or database!", "Error", MessageBoxButton.OK, MessageBoxImage.Error);
                             }
                         }
+                        else
+                        {
+                            HandyMessageBox.Show("Invalid connection or database!", "Error", MessageBoxButton.OK, MessageBoxImage.Error);
+                        }
                     }
 
                     if (con.State == ConnectionState.Open)

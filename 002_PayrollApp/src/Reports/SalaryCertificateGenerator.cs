@@ -77,8 +77,8 @@ namespace PayrollApp.Reports
                             col.Item()
                                 .Element(e => ApplyHAlign(
                                     e, tmpl.TitleAlignment))
-                                .Text(tmpl.TitleText
-                                    ?? "SALARY CERTIFICATE")
+                                .Text(string.IsNullOrWhiteSpace(tmpl.TitleText)
+                                    ? "SALARY CERTIFICATE" : tmpl.TitleText)
                                 .FontSize(tmpl.TitleFontSize > 0
                                     ? (float)tmpl.TitleFontSize : 14)
                                 .Weight(tmpl.TitleBold ? FontWeight.Bold : FontWeight.Normal)
@@ -273,13 +273,13 @@ namespace PayrollApp.Reports
                                         .BorderColor("#94A3B8");
                                     sig.Item().Height(4);
                                     sig.Item()
-                                        .Text(tmpl.SignatoryName
-                                              ?? "HR Manager")
+                                        .Text(string.IsNullOrWhiteSpace(tmpl.SignatoryName)
+                                              ? "HR Manager" : tmpl.SignatoryName)
                                         .FontSize(10)
                                         .Bold();
                                     sig.Item()
-                                        .Text(tmpl.SignatoryTitle
-                                              ?? "Human Resources")
+                                        .Text(string.IsNullOrWhiteSpace(tmpl.SignatoryTitle)
+                                              ? "Human Resources" : tmpl.SignatoryTitle)
                                         .FontSize(9)
                                         .FontColor(TextSecHex);
                                 });

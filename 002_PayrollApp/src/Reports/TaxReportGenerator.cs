@@ -131,12 +131,12 @@ namespace PayrollApp.Reports
                                 foreach (var scheme in activeSchemes)
                                 {
                                     decimal totalGross = entries.Sum(e => e.GrossPay);
-                                    // The summary sums the unrounded products and rounds only when
-                                    // formatting with N2.
+                                    // The summary adds up the same rounded per-row amounts as the
+                                    // scheme's detail table, so both show the same totals.
                                     decimal totalEmp   = entries.Sum(e =>
-                                        e.GrossPay * scheme.EmployeeRate / 100);
+                                        Math.Round(e.GrossPay * scheme.EmployeeRate / 100, 2));
                                     decimal totalErp   = entries.Sum(e =>
-                                        e.GrossPay * scheme.EmployerRate / 100);
+                                        Math.Round(e.GrossPay * scheme.EmployerRate / 100, 2));
                                     decimal grandTotal = totalEmp + totalErp;
 
                                     string bg = alt ? BgLightHex : "#FFFFFF";

@@ -94,7 +94,8 @@ namespace PayrollApp.UpdateApp
             {
                 double bytesIn = double.Parse(e.BytesReceived.ToString());
                 double totalBytes = double.Parse(e.TotalBytesToReceive.ToString());
-                double percentage = bytesIn / totalBytes * 100;
+                // With no length sent (-1 or 0) the bar stays at 0 until the download completes.
+                double percentage = totalBytes > 0 ? bytesIn / totalBytes * 100 : 0;
 
                 progressBar.Value = int.Parse(Math.Truncate(percentage).ToString());
             }
@@ -137,14 +138,9 @@ namespace PayrollApp.UpdateApp
         {
             try
             {
-                using (var con = new MySql.Data.MySqlClient.MySqlConnection(
-                    Database.ConnectionFactory.GetSqlConnection()))
-                {
-                    if (con.State == System.Data.ConnectionState.Open)
-                    {
-                        con.Close();
-                    }
-                }
+                // Connections are opened per query and pooled when disposed, so the pool holds
+                // the ones still open to the server.
+                MySql.Data.MySqlClient.MySqlConnection.ClearAllPools();
             }
             catch (Exception)
             {

@@ -86,9 +86,9 @@ namespace PayrollApp.UpdateApp
 
                 Mouse.OverrideCursor = null;
             }
-            catch (Exception)
+            catch (Exception ex)
             {
-                NavigationService?.Navigate(new MessageUpdatePage("No updates are available.", "Ok"));
+                NavigationService?.Navigate(new MessageUpdatePage(ex.Message, "Ok"));
                 if (xmlReader != null)
                 {
                     xmlReader.Close();

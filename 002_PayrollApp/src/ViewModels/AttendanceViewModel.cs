@@ -244,8 +244,9 @@ namespace PayrollApp.ViewModels
 
             _attRepo.ClockOut(TodayRecord.Id, now);
 
-            // Recalculate
-            var updated = _attRepo.GetByEmployeeAndDate(ClockEmployee.Id, DateTime.Today);
+            // Recalculate. The record is found by its own work date, which is yesterday when the
+            // shift ran past midnight.
+            var updated = _attRepo.GetByEmployeeAndDate(ClockEmployee.Id, TodayRecord.WorkDate);
             if (updated != null)
             {
                 AttendanceCalculator.Calculate(updated, sched, emp.GracePeriodMinutes);
@@ -360,34 +361,25 @@ namespace PayrollApp.ViewModels
 
         private void SaveEdit()
         {
-            // Changes go straight onto the selected record, so a validation failure later can
-            // leave ClockIn already changed in memory but not saved.
+            // Both times are parsed before anything is written onto the selected record, so a
+            // validation failure leaves it as it was.
             if (SelectedRecord == null) return;
             var r = SelectedRecord;
 
-            // Parse times — treat as local time for same day as work date
-            if (!string.IsNullOrWhiteSpace(EditClockIn))
-            {
-                // TimeSpan.TryParse also accepts forms such as "8" or "1.08:00", and a value of 24
-                // hours or more moves the time to a later day.
-                if (TimeSpan.TryParse(EditClockIn, out var tIn))
-                    r.ClockIn = r.WorkDate.Date + tIn;
-                else
-                { HandyMessageBox.Show("Invalid Clock In time. Use HH:mm format.", "Validation", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
-            }
-            else r.ClockIn = null;
+            // Parse times — treat as local time for same day as work date. TryParseTime reads
+            // times of day only (as the import does), so a bare "8" is refused, not read as days.
+            var clockIn = TryParseTime(EditClockIn, r.WorkDate);
+            if (!string.IsNullOrWhiteSpace(EditClockIn) && clockIn == null)
+            { HandyMessageBox.Show("Invalid Clock In time. Use HH:mm format.", "Validation", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
 
-            if (!string.IsNullOrWhiteSpace(EditClockOut))
-            {
-                // Clock Out is anchored to the work date, so a shift past midnight gives a Clock
-                // Out earlier than Clock In.
-                if (TimeSpan.TryParse(EditClockOut, out var tOut))
-                    r.ClockOut = r.WorkDate.Date + tOut;
-                else
-                { HandyMessageBox.Show("Invalid Clock Out time. Use HH:mm format.", "Validation", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
-            }
-            else r.ClockOut = null;
+            // Clock Out is anchored to the work date, so a shift past midnight gives a Clock
+            // Out earlier than Clock In.
+            var clockOut = TryParseTime(EditClockOut, r.WorkDate);
+            if (!string.IsNullOrWhiteSpace(EditClockOut) && clockOut == null)
+            { HandyMessageBox.Show("Invalid Clock Out time. Use HH:mm format.", "Validation", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
 
+            r.ClockIn      = clockIn;
+            r.ClockOut     = clockOut;
             r.BreakMinutes = EditBreakMin;
             r.Notes        = EditNotes;
             r.Status       = EditStatus;
@@ -623,7 +615,7 @@ namespace PayrollApp.ViewModels
 
             TodayRecord = _attRepo.GetByEmployeeAndDate(ClockEmployee.Id, DateTime.Today);
 
-            // A record with neither time set leaves ClockStatus at its previous value.
+            // A record with neither time set counts as not clocked in.
             if (TodayRecord == null)
                 ClockStatus = "Not clocked in today.";
             else if (TodayRecord.ClockIn.HasValue && !TodayRecord.ClockOut.HasValue)
@@ -631,6 +623,8 @@ namespace PayrollApp.ViewModels
             else if (TodayRecord.ClockOut.HasValue)
                 ClockStatus = $"{TodayRecord.ClockIn:HH:mm} → {TodayRecord.ClockOut:HH:mm}  " +
                               $"({TodayRecord.WorkedMinutes / 60.0:F2} h worked)";
+            else
+                ClockStatus = "Not clocked in today.";
         }
 
         // ── Export ────────────────────────────────────────────────────────
@@ -818,8 +812,9 @@ namespace PayrollApp.ViewModels
                             var rec = existing ?? new AttendanceRecord { EmployeeId = emp.Id, WorkDate = workDate };
                             rec.ClockIn     = clockIn;
                             rec.ClockOut    = clockOut;
-                            rec.BreakMinutes = GetCellInt(row, colMap, "BreakMinutes");
-                            rec.Notes       = GetCellString(row, colMap, "Notes");
+                            // A column the sheet lacks keeps the record's stored break and notes.
+                            if (colMap.ContainsKey("BreakMinutes")) rec.BreakMinutes = GetCellInt(row, colMap, "BreakMinutes");
+                            if (colMap.ContainsKey("Notes"))        rec.Notes        = GetCellString(row, colMap, "Notes");
 
                             string statusStr = GetCellString(row, colMap, "Status");
                             // An unknown or blank status leaves the existing status, or the
@@ -902,8 +897,7 @@ namespace PayrollApp.ViewModels
         private static string GetCellString(ClosedXML.Excel.IXLRow row,
             Dictionary<string, int> map, string col)
         {
-            // A missing optional column reads as an empty string, so Notes is cleared on update
-            // when the sheet has no Notes column.
+            // A missing optional column reads as an empty string.
             if (!map.ContainsKey(col)) return "";
             return row.Cell(map[col]).GetString()?.Trim() ?? "";
         }
@@ -911,7 +905,7 @@ namespace PayrollApp.ViewModels
         private static int GetCellInt(ClosedXML.Excel.IXLRow row,
             Dictionary<string, int> map, string col)
         {
-            // A missing BreakMinutes column gives 0 break minutes, not the schedule default.
+            // A missing column gives 0.
             if (!map.ContainsKey(col)) return 0;
             var cell = row.Cell(map[col]);
             // Numeric cells are truncated, not rounded: 30.9 becomes 30. Text that fails to parse

@@ -158,6 +158,11 @@ namespace PayrollApp.ViewModels
             if (string.IsNullOrWhiteSpace(Code) || string.IsNullOrWhiteSpace(FullName))
             { global::HandyControl.Controls.MessageBox.Show("Employee Code and Full Name are required.", "Validation", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
 
+            // Checked before the form is copied onto the selected employee, so a refused code
+            // leaves the listed employee as it was.
+            if (_empRepo.EmployeeCodeExists(Code!.Trim(), _selected?.Id ?? 0))
+            { global::HandyControl.Controls.MessageBox.Show("Employee Code already in use.", "Duplicate", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
+
             var e = _selected ?? new Employee();
             e.EmployeeCode           = Code!.Trim();
             e.FullName               = FullName!.Trim();
@@ -183,15 +188,11 @@ namespace PayrollApp.ViewModels
 
             if (e.Id == 0)
             {
-                if (_empRepo.EmployeeCodeExists(e.EmployeeCode))
-                { global::HandyControl.Controls.MessageBox.Show("Employee Code already in use.", "Duplicate", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
                 e.Id = _empRepo.Insert(e);
                 Employees.Add(e);
             }
             else
             {
-                if (_empRepo.EmployeeCodeExists(e.EmployeeCode, e.Id))
-                { global::HandyControl.Controls.MessageBox.Show("Employee Code already in use.", "Duplicate", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
                 _empRepo.Update(e);
                 int idx = Employees.IndexOf(_selected!);
                 if (idx >= 0) Employees[idx] = e;
@@ -298,11 +299,7 @@ namespace PayrollApp.ViewModels
             SelectedSchedule = Schedules.FirstOrDefault(s => s.IsDefault) ?? Schedules.FirstOrDefault();
         }
 
-        private static string HashPassword(string pwd)
-        {
-            using var sha = System.Security.Cryptography.SHA256.Create();
-            var bytes = sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(pwd));
-            return BitConverter.ToString(bytes).Replace("-", "").ToLower();
-        }
+        // Salted as at sign-in, so LoginViewModel.VerifyPassword accepts it.
+        private static string HashPassword(string pwd) => LoginViewModel.HashPassword(pwd);
     }
 }

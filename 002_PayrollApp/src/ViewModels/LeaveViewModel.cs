@@ -378,11 +378,12 @@ namespace PayrollApp.ViewModels
 
         private void ClearForm()
         {
+            // Reset first: the date setters below work the count out again for a selected employee.
+            CalculatedDays = 0;
             NewType  = LeaveType.Annual;
             NewStart = System.DateTime.Today;
             NewEnd   = System.DateTime.Today;
             NewReason = string.Empty;
-            CalculatedDays = 0;
         }
     }
 }

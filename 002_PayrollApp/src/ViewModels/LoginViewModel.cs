@@ -1,6 +1,8 @@
 using PayrollApp.Data;
 using PayrollApp.Helpers;
 using System;
+using System.Linq;
+using System.Security.Cryptography;
 
 namespace PayrollApp.ViewModels
 {
@@ -45,10 +47,9 @@ namespace PayrollApp.ViewModels
             IsLoggingIn = true;
             try
             {
-                string hashed = HashPassword(PasswordClear);
                 var user = _empRepo.GetByUsername(Username);
 
-                if (user == null || user.PasswordHash != hashed)
+                if (user == null || !VerifyPassword(PasswordClear, user.PasswordHash))
                 {
                     ErrorMessage = "Invalid username or password.";
                     return;
@@ -68,11 +69,35 @@ namespace PayrollApp.ViewModels
             }
         }
 
+        private const int HashIterations = 100_000;
+
+        /// <summary>
+        /// A random 16-byte salt and a 32-byte PBKDF2-SHA256 key, kept together as 64 Base64
+        /// characters, the size of the password_hash column.
+        /// </summary>
         internal static string HashPassword(string pwd)
         {
-            using var sha = System.Security.Cryptography.SHA256.Create();
-            var bytes = sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(pwd));
-            return BitConverter.ToString(bytes).Replace("-", "").ToLower();
+            byte[] salt = RandomNumberGenerator.GetBytes(16);
+            byte[] key  = Rfc2898DeriveBytes.Pbkdf2(pwd, salt, HashIterations, HashAlgorithmName.SHA256, 32);
+            return Convert.ToBase64String(salt.Concat(key).ToArray());
+        }
+
+        /// <summary>
+        /// Checks a password against a hash that HashPassword made, or against one saved before
+        /// salting: a single SHA-256 pass in 64 lower-case hex digits.
+        /// </summary>
+        internal static bool VerifyPassword(string pwd, string stored)
+        {
+            if (string.IsNullOrEmpty(stored)) return false;
+            if (stored.Length == 64 && stored.All(c => c is >= '0' and <= '9' or >= 'a' and <= 'f'))
+            {
+                using var sha = SHA256.Create();
+                var bytes = sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(pwd));
+                return BitConverter.ToString(bytes).Replace("-", "").ToLower() == stored;
+            }
+            byte[] saved = Convert.FromBase64String(stored);
+            byte[] key   = Rfc2898DeriveBytes.Pbkdf2(pwd, saved[..16], HashIterations, HashAlgorithmName.SHA256, 32);
+            return CryptographicOperations.FixedTimeEquals(key, saved[16..]);
         }
     }
 }

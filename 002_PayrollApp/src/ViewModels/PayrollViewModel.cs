@@ -100,8 +100,9 @@ namespace PayrollApp.ViewModels
             LockPeriodCommand = new RelayCommand(LockPeriod, () => AppSession.IsAdmin && SelectedPeriod != null && !SelectedPeriodIsLocked);
             StartRenameCommand = new RelayCommand(StartRename, () => AppSession.IsAdmin && CanEditSelected);
             // This has no admin check of its own. It depends on IsRenaming, which only StartRename
-            // sets, and StartRename is admin-only.
-            ConfirmRenameCommand = new RelayCommand(ConfirmRename, () => IsRenaming && !string.IsNullOrWhiteSpace(RenameText));
+            // sets, and StartRename is admin-only. The selection may have moved since, so the
+            // period it would rename must still be unlocked.
+            ConfirmRenameCommand = new RelayCommand(ConfirmRename, () => IsRenaming && CanEditSelected && !string.IsNullOrWhiteSpace(RenameText));
             CancelRenameCommand = new RelayCommand(CancelRename);
             DeletePeriodCommand = new RelayCommand(DeletePeriod, () => AppSession.IsAdmin && CanEditSelected);
             PrintPaySlipCommand = new RelayCommand(PrintPaySlip, () => CanPrintSlip);
@@ -255,13 +256,17 @@ namespace PayrollApp.ViewModels
                     records.Add(new AttendanceRecord { EmployeeId = emp.Id, WorkDate = d, Status = AttendanceStatus.Absent });
                 }
 
-                // Count approved paid leave days that fall within this payroll period
+                // Count approved paid leave days that fall within this payroll period: each leave
+                // counts its scheduled days inside the period, so one that runs past either end is
+                // not counted in full.
                 var approvedLeaves = _leaveRepo.GetByEmployee(emp.Id)
                     .Where(l => l.IsPaid
                              && l.Status == LeaveStatus.Approved
                              && l.StartDate.Date <= period.EndDate.Date
                              && l.EndDate.Date >= period.StartDate.Date)
-                    .Sum(l => l.WorkingDays);
+                    .Sum(l => SalaryCalculator.CountScheduledWorkdays(sched,
+                        l.StartDate > period.StartDate ? l.StartDate : period.StartDate,
+                        l.EndDate   < period.EndDate   ? l.EndDate   : period.EndDate));
 
                 var entry = SalaryCalculator.CalculatePayrollEntry(emp, sched, records, AppSession.Settings, period, approvedLeaves);
 

@@ -70,12 +70,13 @@ namespace PayrollApp.ViewModels
             set
             {
                 // Changing the report type hides or shows the scheme filter and clears the shown
-                // data. _lastTable is kept, so export still uses the previous run's table.
+                // data, and the table that export would write, until the report is run again.
                 SetField(ref _reportType, value);
                 OnPropertyChanged(nameof(SchemeFilterVisible));
                 // Clear stale data so user knows to re-run
                 ReportData = null;
                 SummaryText = null;
+                _lastTable = null;
             }
         }
         public Visibility SchemeFilterVisible =>
@@ -188,8 +189,8 @@ namespace PayrollApp.ViewModels
                 });
 
                 // _lastTable feeds the export commands' CanExecute, which needs at least one row,
-                // so it stays set until a later run replaces it. A failed run leaves the previous
-                // table in place.
+                // so it stays set until a later run replaces it or the report type changes. A
+                // failed run leaves the previous table in place.
                 _lastTable = result.Table;
                 ReportData = result.Table.DefaultView;
                 SummaryText = result.Summary;

@@ -144,7 +144,8 @@ namespace PayrollApp.ViewModels
             _selected = null;
         }
 
-        private void Cancel() { IsEditing = false; LoadForm(); }
+        // LoadForm turns editing on for a selected schedule, so editing is turned off after it.
+        private void Cancel() { LoadForm(); IsEditing = false; }
 
         private void LoadForm()
         {

@@ -38,7 +38,7 @@ namespace PayrollApp.Views
                 employee = empRepo.GetById(AppSession.CurrentUser.Id);
 
             // Can still be null when no employee was passed and no repository or session user was
-            // given. RefreshPreview skips that case, but Download dereferences it.
+            // given. RefreshPreview skips that case, and Download reports it as a failed certificate.
             _employee = employee!;
             _repo = repo;
             _compRepo = compRepo;
@@ -301,15 +301,23 @@ namespace PayrollApp.Views
         private void Download_Click(object sender, RoutedEventArgs e)
         {
             // The PDF is built from the current template in memory, so unsaved edits appear in it.
-            // Saving first makes the stored layout match what was exported, for admins only. This
-            // save sits outside the try block, so a save failure is not caught by the handler
-            // below.
-            if (AppSession.IsAdmin && Template != null)
-                _repo.Save(Template);
+            // Saving first makes the stored layout match what was exported, for admins only. A
+            // save failure is shown, and nothing is exported.
+            try
+            {
+                if (AppSession.IsAdmin && Template != null)
+                    _repo.Save(Template);
+            }
+            catch (Exception ex)
+            {
+                HandyMessageBox.Show("Failed to save template:\n" + ex.Message, "Error",
+                    MessageBoxButton.OK, MessageBoxImage.Error);
+                return;
+            }
 
             // Only spaces are replaced. Other characters in the name go into the suggested file
             // name unchanged.
-            string safeName = _employee.FullName?.Replace(" ", "_") ?? "Employee";
+            string safeName = _employee?.FullName?.Replace(" ", "_") ?? "Employee";
 
             var dlg = new SaveFileDialog
             {
@@ -342,12 +350,23 @@ namespace PayrollApp.Views
             if (Template != null)
             {
                 // Removing the logo is saved at once, unlike other edits, which wait for Save or
-                // Download.
+                // Download. A failed save puts the path back and leaves the logo shown.
+                string oldPath = Template.LogoPath;
                 Template.LogoPath = "";
+                try
+                {
+                    _repo.Save(Template);
+                }
+                catch (Exception ex)
+                {
+                    Template.LogoPath = oldPath;
+                    HandyMessageBox.Show("Failed to remove the logo:\n" + ex.Message, "Error",
+                        MessageBoxButton.OK, MessageBoxImage.Error);
+                    return;
+                }
                 DeleteLogo.Visibility = Visibility.Collapsed;
                 LogoPathBox.Text = string.Empty;
                 LoadLogoPreview(string.Empty);
-                _repo.Save(Template);
                 RefreshPreview();
             }
         }

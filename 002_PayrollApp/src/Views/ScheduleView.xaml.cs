@@ -24,10 +24,10 @@ namespace PayrollApp.Views
             if (VM == null) return;
             var tb = sender as TextBox;
             if (tb == null) return;
-            // Tries the exact "hh:mm" form first, e.g. "08:30", then the general TimeSpan parse as
-            // a fallback.
-            if (TimeSpan.TryParseExact(tb.Text, "hh\\:mm", null, out var ts) ||
-                TimeSpan.TryParse(tb.Text, out ts))
+            // Tries the exact "hh:mm" form first, e.g. "08:30", then a bare hour, e.g. "8" for
+            // 08:00, then the general TimeSpan parse, which must stay under a day.
+            if (TimeSpan.TryParseExact(tb.Text, new[] { "hh\\:mm", "%h" }, null, out var ts) ||
+                (TimeSpan.TryParse(tb.Text, out ts) && ts < TimeSpan.FromDays(1)))
             {
                 // The Tag names which shift boundary this box sets. An unknown tag is ignored.
                 switch (tb.Tag?.ToString())

@@ -145,8 +145,12 @@ namespace PayrollApp.Views
                     {
                         new StatutorySchemeRepository().Delete(scheme.Id);
                     }
-                    catch
+                    catch (System.Exception ex)
                     {
+                        // The row stays, since the scheme is still in the database.
+                        HandyMessageBox.Show("Failed to delete scheme:\n" + ex.Message, "Error",
+                            MessageBoxButton.OK, MessageBoxImage.Error);
+                        return;
                     }
                 }
                 vm.Schemes.Remove(scheme);

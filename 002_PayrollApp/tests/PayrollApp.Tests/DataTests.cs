@@ -51,7 +51,9 @@ namespace PayrollApp.Tests
             var admin = new EmployeeRepository().GetByUsername("admin");
             Assert.NotNull(admin);
             Assert.Equal(UserRole.Admin, admin.Role);
-            Assert.Equal("8c6976e5b5410415bde908bd4dee15dfb167a9c873fc4bb8a81f6f2ab448a918", admin.PasswordHash);
+            // Salted, so not the plain SHA-256 of "admin", and still signs in as "admin".
+            Assert.NotEqual("8c6976e5b5410415bde908bd4dee15dfb167a9c873fc4bb8a81f6f2ab448a918", admin.PasswordHash);
+            Assert.True(PayrollApp.ViewModels.LoginViewModel.VerifyPassword("admin", admin.PasswordHash));
 
             // A second run on the same database adds a missing table and duplicates nothing.
             using (var conn = DatabaseManager.GetConnection())

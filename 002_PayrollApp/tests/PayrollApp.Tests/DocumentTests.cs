@@ -109,6 +109,8 @@ namespace PayrollApp.Tests
                 new() { EmployeeId = 1, Employee = Emp(), BasePay = 1000m },
                 new() { EmployeeId = 2, BasePay = 2000m, TotalAllowances = 345.67m,
                         Employee = new Employee { Id = 2, EmployeeCode = "E-200", FullName = "Omar Ali" } },
+                new() { EmployeeId = 3, BasePay = 100.10m,
+                        Employee = new Employee { Id = 3, EmployeeCode = "E-300", FullName = "Sara Khan" } },
             };
             var schemes = new List<StatutoryScheme>
             {
@@ -123,10 +125,14 @@ namespace PayrollApp.Tests
             string text = PdfText(path);
             Assert.Contains("Payroll Tax Report", text);
             Assert.Contains("Omar Ali", text);
-            // 2,345.67 × 5 % = 117.2835 → 117.28; × 7.5 % = 175.92525 → 175.93.
-            Assert.Contains($"TOTAL {N(3345.67m)} 167.28 250.93 418.21", text);
-            // 2,345.67 × 2 % = 46.91; × 4 % = 93.83.
-            Assert.Contains($"TOTAL {N(3345.67m)} 66.91 133.83 200.74", text);
+            // 2,345.67 × 5 % = 117.2835 → 117.28; × 7.5 % = 175.92525 → 175.93;
+            // 100.10 × 5 % = 5.005 → 5.00; × 7.5 % = 7.5075 → 7.51.
+            Assert.Contains($"TOTAL {N(3445.77m)} 172.28 258.44 430.72", text);
+            // 2,345.67 × 2 % = 46.91; × 4 % = 93.83; 100.10 × 2 % = 2.00; × 4 % = 4.00.
+            Assert.Contains($"TOTAL {N(3445.77m)} 68.91 137.83 206.74", text);
+            // The summary adds the same rounded rows (unrounded it would show 172.29 and 258.43).
+            Assert.Contains("Social Security 5.00% 7.50% 172.28 258.44 430.72", text);
+            Assert.Contains("Pension Fund 2.00% 4.00% 68.91 137.83 206.74", text);
         }
 
         // ── Pay slip (PayrollViewModel) ──────────────────────────────────
@@ -191,10 +197,12 @@ namespace PayrollApp.Tests
         }
 
         [Fact]
-        public void SalaryCertificate_FollowsTheTemplatesBoldSettings()
+        public void SalaryCertificate_FollowsTheTemplatesBoldSettings_BlankTextsTakeTheDefaults()
         {
             string path = TempFile("pdf");
-            var tmpl = new SalaryCertificateTemplate { TitleBold = false, IntroText = "Certified herewith.", IntroBold = true };
+            // A cleared form field is saved as an empty or blank string.
+            var tmpl = new SalaryCertificateTemplate { TitleBold = false, IntroText = "Certified herewith.", IntroBold = true,
+                                                       TitleText = "", SignatoryName = " ", SignatoryTitle = "" };
 
             SalaryCertificateGenerator.Generate(path, Emp(), tmpl, new List<EmployeeCompensation>(), Company);
 
@@ -203,6 +211,7 @@ namespace PayrollApp.Tests
             bool IsBold(string word) => words.First(w => w.Text == word).Letters[0].FontName.Contains("Bold");
             Assert.False(IsBold("CERTIFICATE"));
             Assert.True(IsBold("herewith."));
+            Assert.Contains("HR Manager Human Resources", string.Join(" ", words.Select(w => w.Text)));
         }
 
         // ── Termination documents (TerminationDialog) ────────────────────

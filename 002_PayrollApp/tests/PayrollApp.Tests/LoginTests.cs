@@ -1,4 +1,6 @@
 using System;
+using PayrollApp.Data;
+using PayrollApp.Models;
 using PayrollApp.ViewModels;
 using Xunit;
 
@@ -42,6 +44,20 @@ namespace PayrollApp.Tests
             Assert.False(SignIn(vm));
             Assert.Equal("Invalid username or password.", vm.ErrorMessage);
             Assert.Null(AppSession.CurrentUser);
+        }
+
+        [Fact]
+        public void Passwords_AreSalted_AndHashesSavedBeforeSaltingStillSignIn()
+        {
+            Assert.NotEqual(LoginViewModel.HashPassword("secret"), LoginViewModel.HashPassword("secret"));
+
+            // One SHA-256 pass of "secret" in hex, as passwords were saved before salting.
+            string user = "legacy" + Guid.NewGuid().ToString("N")[..8];
+            new EmployeeRepository().Insert(new Employee { EmployeeCode = user, FullName = "Legacy User", Username = user,
+                PasswordHash = "2bb80d537b1da3e38bd30361aa855686bde0eacd7162fef6a25fe97bf527a25b" });
+
+            Assert.True(SignIn(new LoginViewModel { Username = user, PasswordClear = "secret" }));
+            Assert.False(SignIn(new LoginViewModel { Username = user, PasswordClear = "Secret" }));
         }
 
         [Fact]
