@@ -54,7 +54,7 @@ namespace PayrollApp.Database
             {
                 // Errors are shown in a dialog and then passed on, so callers know the command
                 // failed.
-                HandyMessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Hand);
+                HandyControl.Controls.MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Hand);
                 throw;
             }
             finally
@@ -86,7 +86,7 @@ namespace PayrollApp.Database
                 // Clears any busy cursor before showing the dialog. Every failure is reported as a
                 // missing database, and the method returns null.
                 Mouse.OverrideCursor = null;
-                HandyMessageBox.Show("No database is attached.\nPlease select a valid database or create a new one." , "Error", MessageBoxButton.OK, MessageBoxImage.Hand);
+                HandyControl.Controls.MessageBox.Show("No database is attached.\nPlease select a valid database or create a new one." , "Error", MessageBoxButton.OK, MessageBoxImage.Hand);
                 return null;
             }
             finally

@@ -46,7 +46,7 @@ namespace PayrollApp.Database
             }
             catch (Exception ex)
             {
-                HandyMessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
+                HandyControl.Controls.MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }
         }
 
@@ -62,7 +62,7 @@ namespace PayrollApp.Database
             // the database is checked.
             if (string.IsNullOrEmpty(txtServer.Text) || string.IsNullOrEmpty(txtDB.Text) || string.IsNullOrEmpty(txtPort.Text) || string.IsNullOrEmpty(txtUid.Text) || string.IsNullOrEmpty(txtPassword.Password))
             {
-                HandyMessageBox.Show("All fields are required!", "Information", MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                HandyControl.Controls.MessageBox.Show("All fields are required!", "Information", MessageBoxButton.OK, MessageBoxImage.Asterisk);
                 return;
             }
 
@@ -76,21 +76,20 @@ namespace PayrollApp.Database
                 // The database field is not required because Create makes its own name.
                 if (string.IsNullOrEmpty(txtUid.Text) || string.IsNullOrEmpty(txtServer.Text) || string.IsNullOrEmpty(txtPort.Text) || string.IsNullOrEmpty(txtPassword.Password))
                 {
-                    HandyMessageBox.Show("All fields are required!", "Information", MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                    HandyControl.Controls.MessageBox.Show("All fields are required!", "Information", MessageBoxButton.OK, MessageBoxImage.Asterisk);
                     return;
                 }
      
-                if (HandyMessageBox.Show("This will create a new database or modify the selected one. Continue?", "Database", MessageBoxButton.YesNo, MessageBoxImage.Asterisk) == MessageBoxResult.No)
+                if (HandyControl.Controls.MessageBox.Show("This will create a new database or modify the selected one. Continue?", "Database", MessageBoxButton.YesNo, MessageBoxImage.Asterisk) == MessageBoxResult.No)
                 {
                     return;
                 }
 
                 Mouse.OverrideCursor = Cursors.Wait;
 
-                DateTime dtm = DateTime.Now;
                 // "ddMMyyHHmm" gives ten digits down to the minute, so two creations in the same
                 // minute produce the same name.
-                string strDB = $"payroll_{dtm:ddMMyyHHmm}";
+                string strDB = $"payroll_{DateTime.Now:ddMMyyHHmm}";
 
                 DatabaseManager.Initialize($"Server={txtServer.Text};Port={txtPort.Text};Database={strDB};Uid={txtUid.Text};Pwd={txtPassword.Password}; SslMode=Preferred;");
 
@@ -115,7 +114,7 @@ namespace PayrollApp.Database
             catch (Exception ex)
             {
                 Mouse.OverrideCursor = null;
-                HandyMessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
+                HandyControl.Controls.MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }
         }
 
@@ -171,12 +170,12 @@ namespace PayrollApp.Database
                             }
                             else
                             {
-                                HandyMessageBox.Show("Invalid connection or database!", "Error", MessageBoxButton.OK, MessageBoxImage.Error);
+                                HandyControl.Controls.MessageBox.Show("Invalid connection or database!", "Error", MessageBoxButton.OK, MessageBoxImage.Error);
                             }
                         }
                         else
                         {
-                            HandyMessageBox.Show("Invalid connection or database!", "Error", MessageBoxButton.OK, MessageBoxImage.Error);
+                            HandyControl.Controls.MessageBox.Show("Invalid connection or database!", "Error", MessageBoxButton.OK, MessageBoxImage.Error);
                         }
                     }
 
@@ -194,7 +193,7 @@ namespace PayrollApp.Database
                 Mouse.OverrideCursor = null;
                 // Any failure here (connection, missing table, wrong credentials) shows this one
                 // generic message.
-                HandyMessageBox.Show("Invalid data!\nPlease check and try again.", "Information", MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                HandyControl.Controls.MessageBox.Show("Invalid data!\nPlease check and try again.", "Information", MessageBoxButton.OK, MessageBoxImage.Asterisk);
                 return;
             }
             finally
@@ -244,9 +243,9 @@ namespace PayrollApp.Database
                         {
                             string strRow = dt.Rows[i]["SCHEMA_NAME"].ToString();
 
-                            if (strRow.ToString().ToLower().Contains("payroll_") && strRow.ToLower().Contains("payroll_"))
+                            if (strRow.ToLower().Contains("payroll_"))
                             {
-                                txtDB.Items.Add(dt.Rows[i]["SCHEMA_NAME"].ToString());
+                                txtDB.Items.Add(strRow);
                             }
                         }
                         // The cursor is reset before the message box below, so the dialog doesn't
@@ -259,7 +258,7 @@ namespace PayrollApp.Database
                         }
                         else
                         {
-                            HandyMessageBox.Show("No database exists.\nPlease create a new database and try again.", "Information", MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                            HandyControl.Controls.MessageBox.Show("No database exists.\nPlease create a new database and try again.", "Information", MessageBoxButton.OK, MessageBoxImage.Asterisk);
                         }
                     }
                 }
@@ -269,7 +268,7 @@ namespace PayrollApp.Database
                 Mouse.OverrideCursor = null;
                 // Every failure, including an unreachable server or a bad port, is reported as a
                 // credential error.
-                HandyMessageBox.Show("Username or password is incorrect.\nPlease check and try again.", "Information", MessageBoxButton.OK, MessageBoxImage.Asterisk);
+                HandyControl.Controls.MessageBox.Show("Username or password is incorrect.\nPlease check and try again.", "Information", MessageBoxButton.OK, MessageBoxImage.Asterisk);
             }
             finally
             {
@@ -279,7 +278,7 @@ namespace PayrollApp.Database
 
         private void btnDrop_Click(object sender, RoutedEventArgs e)
         {
-            if (HandyMessageBox.Show($"Drop database '{txtDB.Text}' from server?", "Database", MessageBoxButton.YesNo, MessageBoxImage.Asterisk) == MessageBoxResult.No)
+            if (HandyControl.Controls.MessageBox.Show($"Drop database '{txtDB.Text}' from server?", "Database", MessageBoxButton.YesNo, MessageBoxImage.Asterisk) == MessageBoxResult.No)
             {
                 return;
             }
@@ -308,7 +307,7 @@ namespace PayrollApp.Database
             }
             catch (Exception ex)
             {
-                HandyMessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
+                HandyControl.Controls.MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }
             finally
             {

@@ -53,7 +53,7 @@ namespace PayrollApp.UpdateApp
                        + System.IO.Path.DirectorySeparatorChar;
                 System.IO.Directory.CreateDirectory(path);
 
-                StartDownloadint();
+                StartDownload();
             }
             catch (Exception ex)
             {
@@ -61,7 +61,7 @@ namespace PayrollApp.UpdateApp
             }
         }
 
-        private void StartDownloadint()
+        private void StartDownload()
         {
             try
             {
@@ -92,12 +92,12 @@ namespace PayrollApp.UpdateApp
         {
             try
             {
-                double bytesIn = double.Parse(e.BytesReceived.ToString());
-                double totalBytes = double.Parse(e.TotalBytesToReceive.ToString());
+                double bytesIn = e.BytesReceived;
+                double totalBytes = e.TotalBytesToReceive;
                 // With no length sent (-1 or 0) the bar stays at 0 until the download completes.
                 double percentage = totalBytes > 0 ? bytesIn / totalBytes * 100 : 0;
 
-                progressBar.Value = int.Parse(Math.Truncate(percentage).ToString());
+                progressBar.Value = Math.Truncate(percentage);
             }
             catch (Exception ex)
             {

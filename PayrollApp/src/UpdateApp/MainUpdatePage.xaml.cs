@@ -109,9 +109,9 @@ namespace PayrollApp.UpdateApp
             int result = currentVersion?.CompareTo(latestVersion) ?? 0;
             if (result < 0)
             {
-                string temp = "Version " + latestVersion.Major + "." + latestVersion.Minor + "." + latestVersion.Build + "." + latestVersion.Revision + " of PayrollApp is now available.\n" +
-                              "Would you like to download the new version?";
-                NavigationService?.Navigate(new MessageUpdatePage(temp, "YesNo"));
+                string message = "Version " + latestVersion.Major + "." + latestVersion.Minor + "." + latestVersion.Build + "." + latestVersion.Revision + " of PayrollApp is now available.\n" +
+                                 "Would you like to download the new version?";
+                NavigationService?.Navigate(new MessageUpdatePage(message, "YesNo"));
             }
             else
             {

@@ -229,7 +229,7 @@ namespace PayrollApp.ViewModels
             LoadLog();
             string lateMsg = record != null && record.LateMinutes > 0
                 ? $"\n⚠ Late by {record.LateMinutes:F0} minutes." : "";
-            HandyMessageBox.Show($"Clocked IN at {now:HH:mm:ss}{lateMsg}",
+            HandyControl.Controls.MessageBox.Show($"Clocked IN at {now:HH:mm:ss}{lateMsg}",
                             "Clock In", MessageBoxButton.OK, MessageBoxImage.Information);
         }
 
@@ -256,7 +256,7 @@ namespace PayrollApp.ViewModels
                     ? $"\n⏱ OT: {updated.OvertimeMinutes / 60.0:F2} h (pending approval)"
                     : "";
 
-                HandyMessageBox.Show(
+                HandyControl.Controls.MessageBox.Show(
                     $"Clocked OUT at {now:HH:mm:ss}\n\n" +
                     $"Worked : {updated.WorkedMinutes / 60.0:F2} h\n" +
                     $"Late   : {updated.LateMinutes:F0} min{otMsg}",
@@ -303,7 +303,7 @@ namespace PayrollApp.ViewModels
 
         private void RecalcAll()
         {
-            bool confirm = HandyMessageBox.Show(
+            bool confirm = HandyControl.Controls.MessageBox.Show(
                 "Recalculate all unlocked records in the current filter range?\n\n" +
                 "Existing admin OT approvals are preserved when the OT amount is unchanged.",
                 "Confirm Recalculation", MessageBoxButton.YesNo, MessageBoxImage.Question)
@@ -331,7 +331,7 @@ namespace PayrollApp.ViewModels
                 updated++;
             }
             LoadLog();
-            HandyMessageBox.Show($"Recalculation complete. {updated} record(s) updated.",
+            HandyControl.Controls.MessageBox.Show($"Recalculation complete. {updated} record(s) updated.",
                             "Done", MessageBoxButton.OK, MessageBoxImage.Information);
         }
 
@@ -370,13 +370,13 @@ namespace PayrollApp.ViewModels
             // times of day only (as the import does), so a bare "8" is refused, not read as days.
             var clockIn = TryParseTime(EditClockIn, r.WorkDate);
             if (!string.IsNullOrWhiteSpace(EditClockIn) && clockIn == null)
-            { HandyMessageBox.Show("Invalid Clock In time. Use HH:mm format.", "Validation", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
+            { HandyControl.Controls.MessageBox.Show("Invalid Clock In time. Use HH:mm format.", "Validation", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
 
             // Clock Out is anchored to the work date, so a shift past midnight gives a Clock
             // Out earlier than Clock In.
             var clockOut = TryParseTime(EditClockOut, r.WorkDate);
             if (!string.IsNullOrWhiteSpace(EditClockOut) && clockOut == null)
-            { HandyMessageBox.Show("Invalid Clock Out time. Use HH:mm format.", "Validation", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
+            { HandyControl.Controls.MessageBox.Show("Invalid Clock Out time. Use HH:mm format.", "Validation", MessageBoxButton.OK, MessageBoxImage.Warning); return; }
 
             r.ClockIn      = clockIn;
             r.ClockOut     = clockOut;
@@ -393,7 +393,7 @@ namespace PayrollApp.ViewModels
 
             ShowEditPanel = false;
             LoadLog();
-            HandyMessageBox.Show(
+            HandyControl.Controls.MessageBox.Show(
                 $"Record updated.\n" +
                 $"Worked: {r.WorkedMinutes / 60.0:F2} h  " +
                 $"Late: {r.LateMinutes:F0} min  " +
@@ -430,7 +430,7 @@ namespace PayrollApp.ViewModels
             // SelectedRecord is not updated to the new row, so these flags are re-raised by hand.
             OnPropertyChanged(nameof(CanApproveOT));
             OnPropertyChanged(nameof(CanRejectOT));
-            HandyMessageBox.Show(
+            HandyControl.Controls.MessageBox.Show(
                 $"OT approved: {savedAmt / 60.0:F2} h on {workDate:yyyy-MM-dd}.",
                 "OT Approved", MessageBoxButton.OK, MessageBoxImage.Information);
         }
@@ -455,7 +455,7 @@ namespace PayrollApp.ViewModels
 
             OnPropertyChanged(nameof(CanApproveOT));
             OnPropertyChanged(nameof(CanRejectOT));
-            HandyMessageBox.Show(
+            HandyControl.Controls.MessageBox.Show(
                 $"OT rejected for {workDate:yyyy-MM-dd}.",
                 "OT Rejected", MessageBoxButton.OK, MessageBoxImage.Information);
         }
@@ -467,11 +467,11 @@ namespace PayrollApp.ViewModels
             var pending = LogRecords.Count(r => r.OvertimeMinutes > 0 && r.OvertimeStatus == OvertimeStatus.Pending);
             if (pending == 0)
             {
-                HandyMessageBox.Show("No pending overtime records in the current view.",
+                HandyControl.Controls.MessageBox.Show("No pending overtime records in the current view.",
                                  "Nothing to Approve", MessageBoxButton.OK, MessageBoxImage.Information);
                 return;
             }
-            bool confirm = HandyMessageBox.Show(
+            bool confirm = HandyControl.Controls.MessageBox.Show(
                 $"Approve all {pending} pending overtime record(s) in the current filter?\n\n" +
                 "Already approved or rejected records are NOT affected.",
                 "Confirm Approve All", MessageBoxButton.YesNo, MessageBoxImage.Question) == MessageBoxResult.Yes;
@@ -481,7 +481,7 @@ namespace PayrollApp.ViewModels
             int ids = FilterEmployee?.Id > 0 ? FilterEmployee.Id : 0;
             int count = _attRepo.ApprovePendingOTByRange(FilterFrom, FilterTo, ids > 0 ? ids : (int?)null);
             LoadLog();
-            HandyMessageBox.Show(
+            HandyControl.Controls.MessageBox.Show(
                 $"{count} pending overtime record(s) approved.",
                 "Done", MessageBoxButton.OK, MessageBoxImage.Information);
         }
@@ -491,11 +491,11 @@ namespace PayrollApp.ViewModels
             var pending = LogRecords.Count(r => r.OvertimeMinutes > 0 && r.OvertimeStatus == OvertimeStatus.Pending);
             if (pending == 0)
             {
-                HandyMessageBox.Show("No pending overtime records in the current view.",
+                HandyControl.Controls.MessageBox.Show("No pending overtime records in the current view.",
                                  "Nothing to Reject", MessageBoxButton.OK, MessageBoxImage.Information);
                 return;
             }
-            bool confirm = HandyMessageBox.Show(
+            bool confirm = HandyControl.Controls.MessageBox.Show(
                 $"Reject all {pending} pending overtime record(s) in the current filter?\n\n" +
                 "Already approved or rejected records are NOT affected.",
                 "Confirm Reject All", MessageBoxButton.YesNo, MessageBoxImage.Warning) == MessageBoxResult.Yes;
@@ -504,7 +504,7 @@ namespace PayrollApp.ViewModels
             int ids = FilterEmployee?.Id > 0 ? FilterEmployee.Id : 0;
             int count = _attRepo.RejectPendingOTByRange(FilterFrom, FilterTo, ids > 0 ? ids : (int?)null);
             LoadLog();
-            HandyMessageBox.Show(
+            HandyControl.Controls.MessageBox.Show(
                 $"{count} pending overtime record(s) rejected.",
                 "Done", MessageBoxButton.OK, MessageBoxImage.Information);
         }
@@ -514,7 +514,7 @@ namespace PayrollApp.ViewModels
             var totalOT = LogRecords.Count(r => r.OvertimeMinutes > 0);
             if (totalOT == 0)
             {
-                HandyMessageBox.Show("No overtime records in the current view.",
+                HandyControl.Controls.MessageBox.Show("No overtime records in the current view.",
                                      "Nothing to Approve", MessageBoxButton.OK, MessageBoxImage.Information);
                 return;
             }
@@ -523,7 +523,7 @@ namespace PayrollApp.ViewModels
             var pending  = LogRecords.Count(r => r.OvertimeMinutes > 0 && r.OvertimeStatus == OvertimeStatus.Pending);
             var rejected = LogRecords.Count(r => r.OvertimeMinutes > 0 && r.OvertimeStatus == OvertimeStatus.Rejected);
 
-            bool confirm = HandyMessageBox.Show(
+            bool confirm = HandyControl.Controls.MessageBox.Show(
                 $"Approve ALL {totalOT} overtime record(s) in the current filter?\n\n" +
                 $"  Pending  : {pending}\n" +
                 $"  Rejected : {rejected}  ← these will also be approved\n\n" +
@@ -535,7 +535,7 @@ namespace PayrollApp.ViewModels
             int? emp = FilterEmployee?.Id > 0 ? FilterEmployee.Id : (int?)null;
             int count = _attRepo.ApproveAllOTByRange(FilterFrom, FilterTo, emp);
             LoadLog();
-            HandyMessageBox.Show(
+            HandyControl.Controls.MessageBox.Show(
                 $"{count} overtime record(s) approved.",
                 "Done", MessageBoxButton.OK, MessageBoxImage.Information);
         }
@@ -545,7 +545,7 @@ namespace PayrollApp.ViewModels
             var totalOT = LogRecords.Count(r => r.OvertimeMinutes > 0);
             if (totalOT == 0)
             {
-                HandyMessageBox.Show("No overtime records in the current view.",
+                HandyControl.Controls.MessageBox.Show("No overtime records in the current view.",
                                      "Nothing to Reject", MessageBoxButton.OK, MessageBoxImage.Information);
                 return;
             }
@@ -554,7 +554,7 @@ namespace PayrollApp.ViewModels
             var pending  = LogRecords.Count(r => r.OvertimeMinutes > 0 && r.OvertimeStatus == OvertimeStatus.Pending);
             var approved = LogRecords.Count(r => r.OvertimeMinutes > 0 && r.OvertimeStatus == OvertimeStatus.Approved);
 
-            bool confirm = HandyMessageBox.Show(
+            bool confirm = HandyControl.Controls.MessageBox.Show(
                 $"Reject ALL {totalOT} overtime record(s) in the current filter?\n\n" +
                 $"  Pending  : {pending}\n" +
                 $"  Approved : {approved}  ← these will also be rejected\n\n" +
@@ -566,7 +566,7 @@ namespace PayrollApp.ViewModels
             int? emp = FilterEmployee?.Id > 0 ? FilterEmployee.Id : (int?)null;
             int count = _attRepo.RejectAllOTByRange(FilterFrom, FilterTo, emp);
             LoadLog();
-           HandyMessageBox.Show(
+           HandyControl.Controls.MessageBox.Show(
                 $"{count} overtime record(s) rejected.",
                 "Done", MessageBoxButton.OK, MessageBoxImage.Information);
         }
@@ -580,13 +580,13 @@ namespace PayrollApp.ViewModels
 
             if (unlocked == 0)
             {
-                HandyMessageBox.Show("No records in the current filter.", "Nothing to Delete",
+                HandyControl.Controls.MessageBox.Show("No records in the current filter.", "Nothing to Delete",
                     MessageBoxButton.OK, MessageBoxImage.Information);
                 return;
             }
 
             string empLabel = FilterEmployee?.Id > 0 ? FilterEmployee.FullName : "all employees";
-            bool confirm = HandyMessageBox.Show(
+            bool confirm = HandyControl.Controls.MessageBox.Show(
                 $"Delete {actual} unlocked record(s) for {empLabel}\n" +
                 $"from {FilterFrom:yyyy-MM-dd} to {FilterTo:yyyy-MM-dd}?\n\n" +
                 (locked > 0 ? $"⚠ {locked} locked record(s) will be skipped.\n\n" : "") +
@@ -601,7 +601,7 @@ namespace PayrollApp.ViewModels
             // the result can differ from actual if data changed since the last load.
             int deleted = _attRepo.DeleteByRange(FilterFrom, FilterTo, empId);
             LoadLog();
-            HandyMessageBox.Show(
+            HandyControl.Controls.MessageBox.Show(
                 $"{deleted} record(s) deleted." +
                 (locked > 0 ? $"\n{locked} locked record(s) were skipped." : ""),
                 "Deleted", MessageBoxButton.OK, MessageBoxImage.Information);
@@ -719,12 +719,12 @@ namespace PayrollApp.ViewModels
                     wb.SaveAs(dlg.FileName);
                 }
 
-                HandyMessageBox.Show($"Exported {LogRecords.Count} record(s).",
+                HandyControl.Controls.MessageBox.Show($"Exported {LogRecords.Count} record(s).",
                                 "Export Complete", MessageBoxButton.OK, MessageBoxImage.Information);
             }
             catch (Exception ex)
             {
-                HandyMessageBox.Show($"Export failed:\n{ex.Message}",
+                HandyControl.Controls.MessageBox.Show($"Export failed:\n{ex.Message}",
                                 "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }
         }
@@ -740,7 +740,7 @@ namespace PayrollApp.ViewModels
             };
             if (dlg.ShowDialog() != true) return;
 
-            var confirm = HandyMessageBox.Show(
+            var confirm = HandyControl.Controls.MessageBox.Show(
                 "Importing will INSERT new records and UPDATE existing unlocked records.\n" +
                 "Locked records will be skipped.\n\nContinue?",
                 "Confirm Import", MessageBoxButton.YesNo, MessageBoxImage.Question);
@@ -758,7 +758,7 @@ namespace PayrollApp.ViewModels
                     int headerRow = FindHeaderRow(ws);
                     if (headerRow < 0)
                     {
-                        HandyMessageBox.Show("Could not find header row. Column A must contain 'EmployeeCode'.",
+                        HandyControl.Controls.MessageBox.Show("Could not find header row. Column A must contain 'EmployeeCode'.",
                                         "Format Error", MessageBoxButton.OK, MessageBoxImage.Warning);
                         return;
                     }
@@ -770,7 +770,7 @@ namespace PayrollApp.ViewModels
                     foreach (var c in req)
                         if (!colMap.ContainsKey(c))
                         {
-                            HandyMessageBox.Show($"Required column '{c}' not found.",
+                            HandyControl.Controls.MessageBox.Show($"Required column '{c}' not found.",
                                             "Format Error", MessageBoxButton.OK, MessageBoxImage.Warning);
                             return;
                         }
@@ -845,7 +845,7 @@ namespace PayrollApp.ViewModels
                                    $"Skipped: {skipped}\nErrors: {errors}";
                 if (errLog.Length > 0) resultMsg += $"\n\nDetails:\n{errLog}";
 
-                HandyMessageBox.Show(resultMsg, "Import Result",
+                HandyControl.Controls.MessageBox.Show(resultMsg, "Import Result",
                                 MessageBoxButton.OK,
                                 errors > 0 ? MessageBoxImage.Warning : MessageBoxImage.Information);
                 // The log reloads only after the result dialog is closed.
@@ -853,7 +853,7 @@ namespace PayrollApp.ViewModels
             }
             catch (Exception ex)
             {
-                HandyMessageBox.Show($"Import failed:\n{ex.Message}",
+                HandyControl.Controls.MessageBox.Show($"Import failed:\n{ex.Message}",
                                 "Error", MessageBoxButton.OK, MessageBoxImage.Error);
             }
         }

@@ -49,7 +49,7 @@ namespace PayrollApp.Views
                 emp.PasswordHash = LoginViewModel.HashPassword(NewPasswordBox.Password);
                 _empRepo.Update(emp);
 
-                HandyMessageBox.Show("Your password has been reset.", "Reset Password",
+                HandyControl.Controls.MessageBox.Show("Your password has been reset.", "Reset Password",
                     MessageBoxButton.OK, MessageBoxImage.Information);
                 Close();
             }

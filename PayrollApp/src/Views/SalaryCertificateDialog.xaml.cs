@@ -226,12 +226,12 @@ namespace PayrollApp.Views
                 // message and leaves the preview as it was.
                 _repo.Save(Template);
                 RefreshPreview();
-                HandyMessageBox.Show("Template saved successfully.", "Saved",
+                HandyControl.Controls.MessageBox.Show("Template saved successfully.", "Saved",
                     MessageBoxButton.OK, MessageBoxImage.Information);
             }
             catch (Exception ex)
             {
-                HandyMessageBox.Show("Failed to save template:\n" + ex.Message, "Error",
+                HandyControl.Controls.MessageBox.Show("Failed to save template:\n" + ex.Message, "Error",
                     MessageBoxButton.OK, MessageBoxImage.Error);
             }
         }
@@ -310,7 +310,7 @@ namespace PayrollApp.Views
             }
             catch (Exception ex)
             {
-                HandyMessageBox.Show("Failed to save template:\n" + ex.Message, "Error",
+                HandyControl.Controls.MessageBox.Show("Failed to save template:\n" + ex.Message, "Error",
                     MessageBoxButton.OK, MessageBoxImage.Error);
                 return;
             }
@@ -333,13 +333,13 @@ namespace PayrollApp.Views
                     dlg.FileName, _employee, Template ?? new SalaryCertificateTemplate(),
                     _compensations, _companyName);
 
-                if (HandyMessageBox.Show("Certificate saved. Open it now?", "Downloaded",
+                if (HandyControl.Controls.MessageBox.Show("Certificate saved. Open it now?", "Downloaded",
                         MessageBoxButton.YesNo, MessageBoxImage.Information) == MessageBoxResult.Yes)
                     Process.Start(new ProcessStartInfo(dlg.FileName) { UseShellExecute = true });
             }
             catch (Exception ex)
             {
-                HandyMessageBox.Show("Failed to generate certificate:\n" + ex.Message, "Error",
+                HandyControl.Controls.MessageBox.Show("Failed to generate certificate:\n" + ex.Message, "Error",
                     MessageBoxButton.OK, MessageBoxImage.Error);
             }
         }
@@ -360,7 +360,7 @@ namespace PayrollApp.Views
                 catch (Exception ex)
                 {
                     Template.LogoPath = oldPath;
-                    HandyMessageBox.Show("Failed to remove the logo:\n" + ex.Message, "Error",
+                    HandyControl.Controls.MessageBox.Show("Failed to remove the logo:\n" + ex.Message, "Error",
                         MessageBoxButton.OK, MessageBoxImage.Error);
                     return;
                 }

@@ -148,7 +148,7 @@ namespace PayrollApp.Views
                     catch (System.Exception ex)
                     {
                         // The row stays, since the scheme is still in the database.
-                        HandyMessageBox.Show("Failed to delete scheme:\n" + ex.Message, "Error",
+                        HandyControl.Controls.MessageBox.Show("Failed to delete scheme:\n" + ex.Message, "Error",
                             MessageBoxButton.OK, MessageBoxImage.Error);
                         return;
                     }
