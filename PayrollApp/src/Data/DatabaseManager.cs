@@ -11,14 +11,14 @@ namespace PayrollApp.Data
     /// </summary>
     public static class DatabaseManager
     {
-        private static string _initialized;
+        private static string _initializedConnectionString;
 
         // ── Connection ────────────────────────────────────────
         /// <summary>A new, already open connection; the caller disposes it.</summary>
         public static MySqlConnection GetConnection()
         {
             string cs = ConnectionFactory.GetSqlConnection();
-            if (string.IsNullOrEmpty(cs)) cs = _initialized;
+            if (string.IsNullOrEmpty(cs)) cs = _initializedConnectionString;
             if (string.IsNullOrEmpty(cs))
                 throw new InvalidOperationException("No database is configured. Select or create a database first.");
 
@@ -72,7 +72,7 @@ namespace PayrollApp.Data
                     if ((long)cmd.ExecuteScalar() == 0) InsertAdmin(conn);
             }
 
-            _initialized = builder.ConnectionString;
+            _initializedConnectionString = builder.ConnectionString;
         }
 
         /// <summary>The first account, so a new database can be signed in to.</summary>
@@ -88,7 +88,7 @@ namespace PayrollApp.Data
             cmd.Parameters.AddWithValue("@hire", DateTime.Today);
             cmd.Parameters.AddWithValue("@user", "admin");
             cmd.Parameters.AddWithValue("@pass", hash);
-            cmd.Parameters.AddWithValue("@role", 0);   // UserRole.Admin
+            cmd.Parameters.AddWithValue("@role", (int)Models.UserRole.Admin);
             cmd.ExecuteNonQuery();
         }
 

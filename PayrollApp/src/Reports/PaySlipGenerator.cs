@@ -267,7 +267,7 @@ namespace PayrollApp.Reports
                                 });
 
                                 // Alternating rows
-                                bool start = false;
+                                bool even = false;
                                 foreach (var s in activeSchemes)
                                 {
                                     // Must use the same formula and rounding as the totals
@@ -275,7 +275,7 @@ namespace PayrollApp.Reports
                                     // add up to the TOTAL STATUTORY cell.
                                     decimal empAmt = Math.Round(grossPay * s.EmployeeRate / 100m, 2);
                                     decimal emplAmt = Math.Round(grossPay * s.EmployerRate / 100m, 2);
-                                    string rowBg = start ? BgWarnHex : "#FFFFFF";
+                                    string rowBg = even ? BgWarnHex : "#FFFFFF";
 
                                     table.Cell().Background(rowBg).PaddingLeft(8).Padding(5)
                                         .Text(s.AuthorityName).FontSize(8.5f);
@@ -288,7 +288,7 @@ namespace PayrollApp.Reports
                                     table.Cell().Background(rowBg).Padding(5).AlignRight()
                                         .Text(Fmt(emplAmt)).FontSize(8.5f).FontColor(SuccessHex);
 
-                                    start = !start;
+                                    even = !even;
                                 }
 
                                 // Totals row

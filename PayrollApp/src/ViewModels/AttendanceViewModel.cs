@@ -478,8 +478,8 @@ namespace PayrollApp.ViewModels
             if (!confirm) return;
 
             // An Id of 0 is turned into null below so the repository applies no employee filter.
-            int ids = FilterEmployee?.Id > 0 ? FilterEmployee.Id : 0;
-            int count = _attRepo.ApprovePendingOTByRange(FilterFrom, FilterTo, ids > 0 ? ids : (int?)null);
+            int empId = FilterEmployee?.Id > 0 ? FilterEmployee.Id : 0;
+            int count = _attRepo.ApprovePendingOTByRange(FilterFrom, FilterTo, empId > 0 ? empId : (int?)null);
             LoadLog();
             HandyControl.Controls.MessageBox.Show(
                 $"{count} pending overtime record(s) approved.",
@@ -501,8 +501,8 @@ namespace PayrollApp.ViewModels
                 "Confirm Reject All", MessageBoxButton.YesNo, MessageBoxImage.Warning) == MessageBoxResult.Yes;
             if (!confirm) return;
 
-            int ids = FilterEmployee?.Id > 0 ? FilterEmployee.Id : 0;
-            int count = _attRepo.RejectPendingOTByRange(FilterFrom, FilterTo, ids > 0 ? ids : (int?)null);
+            int empId = FilterEmployee?.Id > 0 ? FilterEmployee.Id : 0;
+            int count = _attRepo.RejectPendingOTByRange(FilterFrom, FilterTo, empId > 0 ? empId : (int?)null);
             LoadLog();
             HandyControl.Controls.MessageBox.Show(
                 $"{count} pending overtime record(s) rejected.",
@@ -515,7 +515,7 @@ namespace PayrollApp.ViewModels
             if (totalOT == 0)
             {
                 HandyControl.Controls.MessageBox.Show("No overtime records in the current view.",
-                                     "Nothing to Approve", MessageBoxButton.OK, MessageBoxImage.Information);
+                                                      "Nothing to Approve", MessageBoxButton.OK, MessageBoxImage.Information);
                 return;
             }
             // Rejected records are counted separately because this bulk action overrides earlier
@@ -532,8 +532,8 @@ namespace PayrollApp.ViewModels
                 == MessageBoxResult.Yes;
             if (!confirm) return;
 
-            int? emp = FilterEmployee?.Id > 0 ? FilterEmployee.Id : (int?)null;
-            int count = _attRepo.ApproveAllOTByRange(FilterFrom, FilterTo, emp);
+            int? empId = FilterEmployee?.Id > 0 ? FilterEmployee.Id : (int?)null;
+            int count = _attRepo.ApproveAllOTByRange(FilterFrom, FilterTo, empId);
             LoadLog();
             HandyControl.Controls.MessageBox.Show(
                 $"{count} overtime record(s) approved.",
@@ -546,7 +546,7 @@ namespace PayrollApp.ViewModels
             if (totalOT == 0)
             {
                 HandyControl.Controls.MessageBox.Show("No overtime records in the current view.",
-                                     "Nothing to Reject", MessageBoxButton.OK, MessageBoxImage.Information);
+                                                      "Nothing to Reject", MessageBoxButton.OK, MessageBoxImage.Information);
                 return;
             }
             // Approved records are counted separately because this bulk action reverses earlier
@@ -563,8 +563,8 @@ namespace PayrollApp.ViewModels
                 == MessageBoxResult.Yes;
             if (!confirm) return;
 
-            int? emp = FilterEmployee?.Id > 0 ? FilterEmployee.Id : (int?)null;
-            int count = _attRepo.RejectAllOTByRange(FilterFrom, FilterTo, emp);
+            int? empId = FilterEmployee?.Id > 0 ? FilterEmployee.Id : (int?)null;
+            int count = _attRepo.RejectAllOTByRange(FilterFrom, FilterTo, empId);
             LoadLog();
            HandyControl.Controls.MessageBox.Show(
                 $"{count} overtime record(s) rejected.",
@@ -574,11 +574,11 @@ namespace PayrollApp.ViewModels
         {
             // This counts every row in the view; actual subtracts the locked ones to show how many
             // should be deleted.
-            int unlocked = LogRecords.Count;
+            int total    = LogRecords.Count;
             int locked   = LogRecords.Count(r => r.IsLocked);
-            int actual   = unlocked - locked;
+            int actual   = total - locked;
 
-            if (unlocked == 0)
+            if (total == 0)
             {
                 HandyControl.Controls.MessageBox.Show("No records in the current filter.", "Nothing to Delete",
                     MessageBoxButton.OK, MessageBoxImage.Information);

@@ -46,12 +46,12 @@ namespace PayrollApp.ViewModels
         private string _username;
         public string Username { get => _username; set => SetField(ref _username, value); }
 
-        private string _role;
-        public string RoleLabel { get => _role; set => SetField(ref _role, value); }
+        private string _roleLabel;
+        public string RoleLabel { get => _roleLabel; set => SetField(ref _roleLabel, value); }
 
         // ── Work Setup ────────────────────────────────────────────────
-        private string _payType;
-        public string PayTypeLabel { get => _payType; set => SetField(ref _payType, value); }
+        private string _payTypeLabel;
+        public string PayTypeLabel { get => _payTypeLabel; set => SetField(ref _payTypeLabel, value); }
 
         private string _scheduleName;
         public string ScheduleName { get => _scheduleName; set => SetField(ref _scheduleName, value); }

@@ -88,26 +88,26 @@ namespace PayrollApp.Views
             row.Children.Add(txDesc);
 
             // EmployeeRate
-            var txEmp = MakeTextBox(scheme.EmployeeRate.ToString("N2"),
+            var txEmployeeRate = MakeTextBox(scheme.EmployeeRate.ToString("N2"),
                 new Thickness(0, 0, 6, 0), TextAlignment.Right);
-            txEmp.TextChanged += (s, _) =>
+            txEmployeeRate.TextChanged += (s, _) =>
             {
                 // Unparseable or partial input such as "" or "-" leaves the last valid rate in
                 // place, so the box can show text that differs from the stored value.
-                if (decimal.TryParse(txEmp.Text, out var v)) scheme.EmployeeRate = v;
+                if (decimal.TryParse(txEmployeeRate.Text, out var v)) scheme.EmployeeRate = v;
             };
-            Grid.SetColumn(txEmp, 2);
-            row.Children.Add(txEmp);
+            Grid.SetColumn(txEmployeeRate, 2);
+            row.Children.Add(txEmployeeRate);
 
             // EmployerRate
-            var txEmpl = MakeTextBox(scheme.EmployerRate.ToString("N2"),
+            var txEmployerRate = MakeTextBox(scheme.EmployerRate.ToString("N2"),
                 new Thickness(0, 0, 6, 0), TextAlignment.Right);
-            txEmpl.TextChanged += (s, _) =>
+            txEmployerRate.TextChanged += (s, _) =>
             {
-                if (decimal.TryParse(txEmpl.Text, out var v)) scheme.EmployerRate = v;
+                if (decimal.TryParse(txEmployerRate.Text, out var v)) scheme.EmployerRate = v;
             };
-            Grid.SetColumn(txEmpl, 3);
-            row.Children.Add(txEmpl);
+            Grid.SetColumn(txEmployerRate, 3);
+            row.Children.Add(txEmployerRate);
 
             // IsActive
             var chk = new CheckBox
