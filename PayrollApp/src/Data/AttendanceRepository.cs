@@ -5,7 +5,7 @@ using PayrollApp.Models;
 
 namespace PayrollApp.Data
 {
-    /// <summary>Phase 2 – Attendance Data Access Layer.</summary>
+    /// <summary>Attendance Data Access Layer.</summary>
     public class AttendanceRepository
     {
         // ── Get single record ─────────────────────────────────────────
@@ -353,8 +353,8 @@ WHERE  work_date BETWEEN @from AND @to;", conn);
                 Id         = r.GetInt32("id"),
                 EmployeeId = Convert.ToInt32(r["employee_id"]),
                 WorkDate   = Convert.ToDateTime(r["work_date"]),
-                ClockIn    = r["clock_in"]  != DBNull.Value ? (DateTime?)Convert.ToDateTime(r["clock_in"])  : null,
-                ClockOut   = r["clock_out"] != DBNull.Value ? (DateTime?)Convert.ToDateTime(r["clock_out"]) : null,
+                ClockIn    = r["clock_in"]  != DBNull.Value ? Convert.ToDateTime(r["clock_in"])  : null,
+                ClockOut   = r["clock_out"] != DBNull.Value ? Convert.ToDateTime(r["clock_out"]) : null,
                 BreakMinutes    = Convert.ToInt32(r["break_minutes"]),
                 Status          = (AttendanceStatus)Convert.ToInt32(r["status"]),
                 Notes           = r["notes"]?.ToString(),

@@ -212,7 +212,7 @@ namespace PayrollApp.Data
                 OvertimeMultiplier           = Convert.ToDecimal(r["overtime_multiplier"]),
                 WorkScheduleId               = r["work_schedule_id"] != DBNull.Value
                                                ? Convert.ToInt32(r["work_schedule_id"])
-                                               : (int?)null,
+                                               : null,
                 GracePeriodMinutes           = Convert.ToInt32(r["grace_period_minutes"]),
                 LateDeductionPerMinute       = Convert.ToDecimal(r["late_deduction_per_minute"]),
                 EarlyLeaveDeductionPerMinute = Convert.ToDecimal(r["early_leave_deduction_per_minute"]),
@@ -220,7 +220,7 @@ namespace PayrollApp.Data
                 HireDate                     = Convert.ToDateTime(r["hire_date"]),
                 TerminationDate              = r["termination_date"] != DBNull.Value
                                                ? Convert.ToDateTime(r["termination_date"])
-                                               : (DateTime?)null,
+                                               : null,
                 Username                     = r["username"]?.ToString(),
                 PasswordHash                 = r["password_hash"]?.ToString(),
                 Role                         = (UserRole)Convert.ToInt32(r["role"])

@@ -181,7 +181,7 @@ namespace PayrollApp.Data
             EndDate   = System.Convert.ToDateTime(r["end_date"]),
             Cycle     = (PayCycle)System.Convert.ToInt32(r["cycle"]),
             IsLocked  = System.Convert.ToBoolean(r["is_locked"]),
-            LockedAt  = r["locked_at"] != System.DBNull.Value ? System.Convert.ToDateTime(r["locked_at"]) : (System.DateTime?)null,
+            LockedAt  = r["locked_at"] != System.DBNull.Value ? System.Convert.ToDateTime(r["locked_at"]) : null,
             LockedBy  = r["locked_by"]?.ToString()
         };
 

@@ -37,9 +37,8 @@ namespace PayrollApp.Reports
             decimal totalPackage = employee.MonthlySalary + totalAllowances;
 
             // compute service length
-            var start = employee.HireDate;
             int years = 0, months = 0, days = 0;
-            var cur = start;
+            var cur = employee.HireDate;
             while (cur.AddYears(years + 1) <= terminationDate) years++;
             cur = cur.AddYears(years);
             while (cur.AddMonths(months + 1) <= terminationDate) months++;

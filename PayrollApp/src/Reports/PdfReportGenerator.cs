@@ -241,7 +241,7 @@ namespace PayrollApp.Reports
                       sums[c] += (decimal)v; vals.Add(v.ToString("N2")); }
                     else if (isInt[c])
                     { long v = Convert.ToInt64(raw);
-                      sums[c] += (decimal)v; vals.Add(v.ToString("N0")); }
+                      sums[c] += v; vals.Add(v.ToString("N0")); }
                     else
                     { vals.Add(raw.ToString()); }
                 }

@@ -72,7 +72,7 @@ namespace PayrollApp.Reports
                                     .Bold().FontSize(16).FontColor(PrimaryHex);
                                 c.Item().Height(2);
                                 c.Item().Text(reportTitle)
-                                    .FontSize(11).FontColor("#64748B");
+                                    .FontSize(11).FontColor(TextSecHex);
                             });
                             row.ConstantItem(200).AlignRight().Column(c =>
                             {
@@ -84,7 +84,7 @@ namespace PayrollApp.Reports
                                 c.Item().Text(period != null
                                     ? $"{period.StartDate:dd MMM yyyy}  –  {period.EndDate:dd MMM yyyy}"
                                     : "")
-                                    .FontSize(9).FontColor("#64748B");
+                                    .FontSize(9).FontColor(TextSecHex);
                                 c.Item().Height(2);
                                 // This uses local machine time when the document is built, not the
                                 // period dates.

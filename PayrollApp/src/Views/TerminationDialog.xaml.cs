@@ -49,8 +49,8 @@ namespace PayrollApp.Views
 
             // Certificate applies only to terminated employees and termination only to active
             // ones; Terminate_Click flips both buttons after a successful update.
-            BtnServiceCert.IsEnabled = employee.IsActive == false;
-            BtnTerminate.IsEnabled = employee.IsActive ? true : false;
+            BtnServiceCert.IsEnabled = !employee.IsActive;
+            BtnTerminate.IsEnabled = employee.IsActive;
 
             RefreshTotal();
         }
@@ -67,8 +67,7 @@ namespace PayrollApp.Views
             TxtSalary.Text = emp.MonthlySalary.ToString("N2");
 
             // Fixed allowances from compensation
-            decimal allowances = _compRepo.GetTotalAllowances(emp.Id);
-            TxtAllowances.Text = allowances.ToString("N2");
+            TxtAllowances.Text = _compRepo.GetTotalAllowances(emp.Id).ToString("N2");
 
             // Leave balance for current year
             var bal = _leaveRepo.GetBalance(emp.Id, DateTime.Today.Year);
@@ -121,8 +120,7 @@ namespace PayrollApp.Views
 
             // Display as Y-M-D
             TxtServiceDetailed.Text = $"{years}  –  {months}  –  {days}";
-            int total = years * 12 + months;
-            TxtTotalMonths.Text = total.ToString();
+            TxtTotalMonths.Text = (years * 12 + months).ToString();
         }
 
         private void TerminationDate_Changed(object sender, SelectionChangedEventArgs e)
@@ -185,8 +183,7 @@ namespace PayrollApp.Views
         private void RefreshTotal()
         {
             // Sums the amounts held in the items, not the text in the boxes.
-            decimal total = _rows.Sum(r => r.Item.Amount);
-            TxtTotal.Text = total.ToString("N2");
+            TxtTotal.Text = _rows.Sum(r => r.Item.Amount).ToString("N2");
         }
 
         // ── Save EOSB ─────────────────────────────────────────────────────────
